@@ -57,7 +57,7 @@ Partial Class Form1
         'OpenFileDialog1
         '
         Me.OpenFileDialog1.FileName = "OpenFileDialog1"
-        Me.OpenFileDialog1.Filter = """Binary Files |*.bin"""
+        Me.OpenFileDialog1.Filter = "Binary Files |*.bin"
         '
         'FW_FileName_TexBox
         '

@@ -689,7 +689,7 @@ Public Class Form1
             SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
             Dim result As Byte = 0
             Try
-                result = Ymodem_Transmit(inputBin, FW_FileName_TexBox.Text, inputBin.Length)
+                result = Ymodem_Transmit(inputBin, Path.GetFileName(FW_FileName_TexBox.Text), inputBin.Length)
             Catch
                 fileData += "Serial Port Error!" & ControlChars.NewLine
                 SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
