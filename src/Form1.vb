@@ -182,22 +182,22 @@ Public Class Form1
         ' and the trailer.
         Dim pktBuf(PACKET_1K_SIZE + PACKET_OVERHEAD) As Byte
         Dim PacketData(256) As Byte
-        Dim blkNumber As UInt32 = 0
+        Dim bufIdx As UInt32 = 0
         Dim tmpByte As Byte = 0
-        Dim response As Byte = 0
+        Dim useCRC16 As Byte = 0
         Dim j As Byte = 0
-        Dim FileSizeStr(2) As Byte
+        Dim reply(2) As Byte
         Dim ackReceived As UInt32 = 0
-        Dim ramsource As UInt32 = 0
+        Dim remaining As UInt32 = 0
         Dim pktSize As UInt32 = 0
         Dim receiveFtrn As UInt32 = 0
-        Dim size As UInt16
+        Dim blkNumber As UInt16
         Dim errors As UInt32
         Dim errorMessage As String = Nothing
 
         ' Nonzero selects the two-byte CRC trailer and zero the one-byte checksum. It is not
         ' changed afterwards.
-        response = 1
+        useCRC16 = 1
         Ymodem_PrepareIntialPacket(pktBuf, sendFileName, sizeFile)
 
         Do
@@ -205,7 +205,7 @@ Public Class Form1
             SerialPort1.DiscardInBuffer()
             Ymodem_SendPacket(pktBuf, (PACKET_1K_SIZE + PACKET_HEADER))
 
-            If (response) Then
+            If (useCRC16) Then
                 Dim CRC16Val As UInt16 = Cal_CRC16(pktBuf, PACKET_HEADER, PACKET_1K_SIZE)
                 ' Send CRC or Check Sum based on CRC16 
                 Dim CRCValByteArray(2) As Byte
@@ -222,8 +222,8 @@ Public Class Form1
             ' Waits up to 10 seconds, since ReadTimeout is in milliseconds. Only a timeout counts
             ' toward the three-error limit; any other non-ACK byte resends the header without
             ' counting.
-            If (Receive_Byte(FileSizeStr(0), CULng(10000)) = 0) Then
-                If (FileSizeStr(0) = ACK) Then
+            If (Receive_Byte(reply(0), CULng(10000)) = 0) Then
+                If (reply(0) = ACK) Then
                     ackReceived = 1
                 End If
             Else
@@ -241,29 +241,28 @@ Public Class Form1
         If errors >= 3 Then
             Return errors
         End If
-        blkNumber = 0
-        ramsource = sizeFile
-        size = 1
-        ' blkNumber is the byte offset into buf of the next packet. size is the YModem sequence
-        ' number and starts at 1 because block 0 carried the file header. For a 1500-byte file,
+        bufIdx = 0
+        remaining = sizeFile
+        blkNumber = 1
+        ' blkNumber starts at 1 because block 0 carried the file header. For a 1500-byte file,
         ' one 1K packet goes first. The 476 bytes left then go out as 128, 128 and 128, and a last
         ' 92 bytes padded with 36 SUB bytes: five packets in all.
-        While (ramsource)
+        While (remaining)
             ' Percentage of bytes already acknowledged, reported before each packet; 512 of 2048
             ' gives 25.
-            BackgroundWorkerFWLoad.ReportProgress(CInt((100 * blkNumber) / (sizeFile)))
-            Ymodem_PreparePacket(buf, blkNumber, pktBuf, size, ramsource)
+            BackgroundWorkerFWLoad.ReportProgress(CInt((100 * bufIdx) / (sizeFile)))
+            Ymodem_PreparePacket(buf, bufIdx, pktBuf, blkNumber, remaining)
             ackReceived = 0
-            FileSizeStr(0) = 0
+            reply(0) = 0
             errors = 0
             Do
-                If (ramsource >= PACKET_1K_SIZE) Then
+                If (remaining >= PACKET_1K_SIZE) Then
                     pktSize = PACKET_1K_SIZE
                 Else
                     pktSize = PACKET_SIZE
                 End If
                 Ymodem_SendPacket(pktBuf, (pktSize + PACKET_HEADER))
-                If (response) Then
+                If (useCRC16) Then
                     Dim CRC16Val As UInt16 = Cal_CRC16(pktBuf, PACKET_HEADER, pktSize)
                     ' Send CRC or Check Sum based on CRC16 
                     Dim CRCValByteArray(2) As Byte
@@ -278,26 +277,26 @@ Public Class Form1
                 End If
 
 
-                If (Receive_Byte(FileSizeStr(0), 10000) = 0) Then
-                    If (FileSizeStr(0) = ACK) Then
+                If (Receive_Byte(reply(0), 10000) = 0) Then
+                    If (reply(0) = ACK) Then
                         ackReceived = 1
-                        If (ramsource > pktSize) Then
-                            blkNumber += pktSize
-                            ramsource -= pktSize
+                        If (remaining > pktSize) Then
+                            bufIdx += pktSize
+                            remaining -= pktSize
                             ' 0x30000 / 0x400 = 192. The check runs only when more data remains
                             ' after the acknowledged packet, and the count includes 128-byte
                             ' packets. Any image that needs 193 or more packets stops with 255
                             ' once packet 192 is acknowledged, while 192 full 1K packets (196608
                             ' bytes) still fit. The cap also keeps the sequence number within the
                             ' Byte passed as pktNo.
-                            If (size = USER_FLASH_SIZE / PACKET_1K_SIZE) Then
+                            If (blkNumber = USER_FLASH_SIZE / PACKET_1K_SIZE) Then
                                 Return 255
                             Else
-                                size += 1
+                                blkNumber += 1
                             End If
                         Else
-                            blkNumber += pktSize
-                            ramsource = 0
+                            bufIdx += pktSize
+                            remaining = 0
                         End If
                     End If
                 Else
@@ -318,8 +317,8 @@ Public Class Form1
         ackReceived = 0
         ' Clearing the reply byte first means a timeout leaves a non-ACK value. A timeout
         ' therefore counts as an error below even though the receive result is ignored.
-        FileSizeStr(0) = 0
-        FileSizeStr(1) = 0
+        reply(0) = 0
+        reply(1) = 0
         errors = 0
         Do
             Dim EOT_Status(1) As Byte
@@ -327,9 +326,9 @@ Public Class Form1
             SerialPort1.Write(EOT_Status, 0, 1)
 
             ' Ignore any potential timeout
-            Receive_Byte(FileSizeStr(0), 10000)
+            Receive_Byte(reply(0), 10000)
 
-            If (FileSizeStr(0) = ACK) Then
+            If (reply(0) = ACK) Then
                 ackReceived = 1
             Else
                 errors += 1
@@ -347,8 +346,8 @@ Public Class Form1
         End If
 
         ackReceived = 0
-        FileSizeStr(0) = 0
-        FileSizeStr(1) = 0
+        reply(0) = 0
+        reply(1) = 0
         errors = 0
         ' An empty block 0 (sequence 0, 128 zero bytes) tells the receiver no further file
         ' follows, and it always carries a CRC trailer. In this loop only a non-ACK reply counts
@@ -368,8 +367,8 @@ Public Class Form1
             CRCValByteArray(0) = Convert.ToByte(CRC16Val >> 8)
             CRCValByteArray(1) = Convert.ToByte(CRC16Val And &HFF)
             SerialPort1.Write(CRCValByteArray, 0, 2)
-            If (Receive_Byte(FileSizeStr(1), 10000) = 0) Then
-                If (FileSizeStr(1) = ACK) Then
+            If (Receive_Byte(reply(1), 10000) = 0) Then
+                If (reply(1) = ACK) Then
                     ackReceived = 1
                 Else
                     errors += 1
@@ -387,15 +386,15 @@ Public Class Form1
             Return errors
         End If
 
-        FileSizeStr(0) = 0
+        reply(0) = 0
         ' ackReceived is still 1 from the previous loop, so this body runs once. A missing or
         ' wrong reply adds to the error count left over from that loop.
         Do
             Dim EOT_StatusBytes(1) As Byte
             EOT_StatusBytes(0) = Convert.ToByte(EOT)
             SerialPort1.Write(EOT_StatusBytes, 0, 1)
-            If (Receive_Byte(FileSizeStr(0), 10000) = 0) Then
-                If (FileSizeStr(0) = ACK) Then
+            If (Receive_Byte(reply(0), 10000) = 0) Then
+                If (reply(0) = ACK) Then
                     ackReceived = 1
                 Else
                     errors += 1
