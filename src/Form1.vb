@@ -90,7 +90,7 @@ Public Class Form1
     ''' </summary>
     Public Function UpdateCRC16(ByVal crcIn As UInt16, ByVal byte_in As Byte) As UInt16
         Dim crc As UInt32 = crcIn
-        Dim inc As UInt32 = CInt(byte_in) Or &H100
+        Dim inc As UInt32 = byte_in Or &H100
         Dim temp As UInt32
         Do
             crc = crc << 1
@@ -181,16 +181,13 @@ Public Class Form1
         ' VB array bounds are inclusive, so this holds 1030 bytes: 3 header bytes, 1024 data bytes
         ' and the trailer.
         Dim pktBuf(PACKET_1K_SIZE + PACKET_OVERHEAD) As Byte
-        Dim PacketData(256) As Byte
         Dim bufIdx As UInt32 = 0
-        Dim tmpByte As Byte = 0
         Dim useCRC16 As Byte = 0
         Dim j As Byte = 0
         Dim reply(2) As Byte
         Dim ackReceived As UInt32 = 0
         Dim remaining As UInt32 = 0
         Dim pktSize As UInt32 = 0
-        Dim receiveFtrn As UInt32 = 0
         Dim blkNumber As UInt16
         Dim errors As UInt32
         Dim errorMessage As String = Nothing
@@ -214,15 +211,14 @@ Public Class Form1
                 SerialPort1.Write(CRCValByteArray, 0, 2)
             Else
                 Dim ChkSumValByteArray(1) As Byte
-                tmpByte = CalChecksum(pktBuf, PACKET_HEADER, PACKET_1K_SIZE)
-                ChkSumValByteArray(0) = tmpByte
+                ChkSumValByteArray(0) = CalChecksum(pktBuf, PACKET_HEADER, PACKET_1K_SIZE)
                 SerialPort1.Write(ChkSumValByteArray, 0, 1)
             End If
 
             ' Waits up to 10 seconds, since ReadTimeout is in milliseconds. Only a timeout counts
             ' toward the three-error limit; any other non-ACK byte resends the header without
             ' counting.
-            If (Receive_Byte(reply(0), CULng(10000)) = 0) Then
+            If (Receive_Byte(reply(0), 10000) = 0) Then
                 If (reply(0) = ACK) Then
                     ackReceived = 1
                 End If
@@ -271,8 +267,7 @@ Public Class Form1
                     SerialPort1.Write(CRCValByteArray, 0, 2)
                 Else
                     Dim ChkSumValByteArray(1) As Byte
-                    tmpByte = CalChecksum(pktBuf, PACKET_HEADER, pktSize)
-                    ChkSumValByteArray(0) = tmpByte
+                    ChkSumValByteArray(0) = CalChecksum(pktBuf, PACKET_HEADER, pktSize)
                     SerialPort1.Write(ChkSumValByteArray, 0, 1)
                 End If
 
@@ -322,7 +317,7 @@ Public Class Form1
         errors = 0
         Do
             Dim EOT_Status(1) As Byte
-            EOT_Status(0) = Convert.ToByte(EOT)
+            EOT_Status(0) = EOT
             SerialPort1.Write(EOT_Status, 0, 1)
 
             ' Ignore any potential timeout
@@ -391,7 +386,7 @@ Public Class Form1
         ' wrong reply adds to the error count left over from that loop.
         Do
             Dim EOT_StatusBytes(1) As Byte
-            EOT_StatusBytes(0) = Convert.ToByte(EOT)
+            EOT_StatusBytes(0) = EOT
             SerialPort1.Write(EOT_StatusBytes, 0, 1)
             If (Receive_Byte(reply(0), 10000) = 0) Then
                 If (reply(0) = ACK) Then
@@ -433,7 +428,7 @@ Public Class Form1
                 End If
                 Application.DoEvents()
 
-                n += CInt(BytesPerTime)
+                n += BytesPerTime
             Loop
 
             Return tempByteArray
