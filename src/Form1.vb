@@ -120,8 +120,8 @@ Public Class Form1
             data(i) = 0
         Next
         data(0) = STX
-        data(1) = 0
-        data(2) = 255
+        data(PACKET_SEQNO_INDEX) = 0
+        data(PACKET_SEQNO_COMP_INDEX) = 255
         System.Array.Copy(System.Text.Encoding.ASCII.GetBytes(fileName), 0, data, PACKET_HEADER, fileName.Length)
         data(PACKET_HEADER + fileName.Length) = 0
         System.Array.Copy(System.Text.Encoding.ASCII.GetBytes(length.ToString), 0, data, PACKET_HEADER + fileName.Length + 1, (length.ToString).Length)
@@ -149,9 +149,9 @@ Public Class Form1
             data(0) = SOH
         End If
 
-        data(1) = pktNo
+        data(PACKET_SEQNO_INDEX) = pktNo
         ' Complement of the sequence number, so 1 gives 254.
-        data(2) = (Not pktNo)
+        data(PACKET_SEQNO_COMP_INDEX) = (Not pktNo)
 
         System.Array.Copy(SourceBuf, SourceBufIdx, data, PACKET_HEADER, size)
 
@@ -348,8 +348,8 @@ Public Class Form1
         ' follows, and it always carries a CRC trailer. In this loop only a non-ACK reply counts
         ' as an error; a timeout resends without counting.
         pktBuf(0) = SOH
-        pktBuf(1) = 0
-        pktBuf(2) = 255
+        pktBuf(PACKET_SEQNO_INDEX) = 0
+        pktBuf(PACKET_SEQNO_COMP_INDEX) = 255
 
         For j = PACKET_HEADER To PACKET_SIZE + PACKET_HEADER - 1
             pktBuf(j) = 0
