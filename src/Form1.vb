@@ -509,26 +509,26 @@ Public Class Form1
     ''' <summary>
     ''' Runs on the worker thread, and UI text goes through SetTextBoxText_ThreadSafe. Every exit
     ''' ends in BackgroundWorkerFWLoad_RunWorkerCompleted, which closes the port and re-enables the
-    ''' controls. fileData holds the whole log because each update replaces the text box contents.
+    ''' controls. statusLog holds the whole log because each update replaces the text box contents.
     ''' </summary>
     Private Sub BackgroundWorkerFWLoad_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorkerFWLoad.DoWork
         Dim portTry As UInt32 = 0
-        Dim fileData As String = ""
+        Dim statusLog As String = ""
         Dim rxStr As String
 
         If TXsel_CheckBox.Checked = True Then
-            fileData += "Starting TX Firmware Load..." & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Starting TX Firmware Load..." & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
         Else
-            fileData += "Starting RX Firmware Load..." & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Starting RX Firmware Load..." & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
         End If
 
-        fileData += "Opening Serial Port..." & ControlChars.NewLine
-        SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+        statusLog += "Opening Serial Port..." & ControlChars.NewLine
+        SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
         If COMPortName = Nothing Then
-            fileData += "No Serial Port Selected!" & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "No Serial Port Selected!" & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             Exit Sub
         End If
 
@@ -551,16 +551,16 @@ Public Class Form1
                 'Nothing Needs to happen here
             End Try
             If SerialPort1.IsOpen = True Then
-                fileData += "Serial Port Opened." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Serial Port Opened." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                 Exit While
             Else
                 System.Threading.Thread.Sleep(PORT_OPEN_WAIT)
             End If
 
             If BackgroundWorkerFWLoad.CancellationPending Then
-                fileData += "Process Canceled." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Process Canceled." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                 Exit Sub
             End If
 
@@ -573,8 +573,8 @@ Public Class Form1
             Catch ex As Exception
                 'Nothing Needs to happen here
             End Try
-            fileData += "Error Opening Serial Port!" & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Error Opening Serial Port!" & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             Exit Sub
         End If
 
@@ -591,8 +591,8 @@ Public Class Form1
             Try
                 inputBin = ReadBinaryFile(FW_FileName_TexBox.Text)
             Catch exInputBin As Exception
-                fileData += "Error Opening Binary File!" & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Error Opening Binary File!" & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                 Return
             End Try
 
@@ -600,8 +600,8 @@ Public Class Form1
 
             If TXsel_CheckBox.Checked = True Then
 
-                fileData += "Reseting TX Processor..." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Reseting TX Processor..." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
 
                 'Some delays here to give time for FTDI to start up
                 SerialPort1.RtsEnable = True
@@ -613,8 +613,8 @@ Public Class Form1
                 SerialPort1.DiscardInBuffer()
                 SerialPort1.DtrEnable = False
 
-                fileData += "Reset Complete." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Reset Complete." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
 
                 System.Threading.Thread.Sleep(100)
             Else
@@ -629,8 +629,8 @@ Public Class Form1
             End If
 
 
-            fileData += "Waiting For Bootloader Start..." & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Waiting For Bootloader Start..." & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
 
             portTry = 0
             ' Sends "BOOT" every 100 ms for up to 50 passes, about 5 seconds, until the "PRILETOR"
@@ -640,15 +640,15 @@ Public Class Form1
                 Dim rxData As String = SerialPort1.ReadExisting()
 
                 If rxData.Contains("???") = True Then 'In BL_Status == None (flash corrupt or preBootLoader or not FW version 1q)
-                    fileData += "FRX is not in the correct mode.  Press FW button AFTER power up (within 2 seconds)." & ControlChars.NewLine
-                    SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                    statusLog += "FRX is not in the correct mode.  Press FW button AFTER power up (within 2 seconds)." & ControlChars.NewLine
+                    SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                     Exit Sub
                 End If
 
                 If rxData.Contains("PRILETOR") = True Then
                     BL_StartFound = 1
-                    fileData += "Bootloader Started." & ControlChars.NewLine
-                    SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                    statusLog += "Bootloader Started." & ControlChars.NewLine
+                    SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                     Exit While
                 Else
                     SerialPort1.Write("BOOT")
@@ -656,8 +656,8 @@ Public Class Form1
                 End If
 
                 If BackgroundWorkerFWLoad.CancellationPending Then
-                    fileData += "Process Canceled." & ControlChars.NewLine
-                    SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                    statusLog += "Process Canceled." & ControlChars.NewLine
+                    SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                     Exit Sub
                 End If
 
@@ -665,11 +665,11 @@ Public Class Form1
             End While
 
             If BL_StartFound = 0 Then
-                fileData += "Bootloader Didn't Respond!" & ControlChars.NewLine
+                statusLog += "Bootloader Didn't Respond!" & ControlChars.NewLine
                 If RXsel_CheckBox.Checked = True Then
-                    fileData += "NOTE: Press FW button after power up and hold for 5 seconds." & ControlChars.NewLine
+                    statusLog += "NOTE: Press FW button after power up and hold for 5 seconds." & ControlChars.NewLine
                 End If
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                 Exit Sub
             End If
 
@@ -679,28 +679,28 @@ Public Class Form1
             SerialPort1.Write("1")
             System.Threading.Thread.Sleep(100)
             rxStr = SerialPort1.ReadExisting()
-            fileData += "Sending Firmware File..." & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Sending Firmware File..." & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             Dim result As Byte = 0
             Try
                 result = Ymodem_Transmit(inputBin, Path.GetFileName(FW_FileName_TexBox.Text), inputBin.Length)
             Catch
-                fileData += "Serial Port Error!" & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Serial Port Error!" & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
                 result = 1
             End Try
 
             ' Result 100 gets no message here because Ymodem_Transmit already wrote the
             ' cancellation text.
             If result = 0 Then
-                fileData += "File Send Completed Successfully." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "File Send Completed Successfully." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             ElseIf (1 <= result) And (result < 20) Then
-                fileData += "File Send Error!" & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "File Send Error!" & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             ElseIf result = 255 Then
-                fileData += "File Too Large for Memory!" & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "File Too Large for Memory!" & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             End If
 
             System.Threading.Thread.Sleep(500)
@@ -708,12 +708,12 @@ Public Class Form1
 
             If ((result) = 0) Then
                 SerialPort1.Write("2")
-                fileData += "Starting Application..." & ControlChars.NewLine
-                SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+                statusLog += "Starting Application..." & ControlChars.NewLine
+                SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
             End If
         Catch ex As Exception
-            fileData += "Firmware Load Error!" & ControlChars.NewLine
-            SetTextBoxText_ThreadSafe(SerialRXTextBox, fileData)
+            statusLog += "Firmware Load Error!" & ControlChars.NewLine
+            SetTextBoxText_ThreadSafe(SerialRXTextBox, statusLog)
         End Try
 
     End Sub
