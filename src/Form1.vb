@@ -91,20 +91,16 @@ Public Class Form1
     Public Function UpdateCRC16(ByVal crcIn As UInt16, ByVal byte_in As Byte) As UInt16
         Dim crc As UInt32 = crcIn
         Dim inc As UInt32 = byte_in Or &H100
-        Dim temp As UInt32
         Do
             crc = crc << 1
             inc = inc << 1
-            temp = inc And &H100
-            If (temp) Then
+            If (inc And &H100) Then
                 crc += 1
             End If
-            temp = crc And &H10000
-            If (temp) Then
+            If (crc And &H10000) Then
                 crc = crc Xor &H1021
             End If
-            temp = inc And &H10000
-        Loop While (Not (temp = &H10000))
+        Loop While (Not ((inc And &H10000) = &H10000))
         Return crc And &HFFFF
     End Function
 
